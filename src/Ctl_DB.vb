@@ -58,7 +58,7 @@ Public Class Ctl_DB
     ''' <param name="Data_Tabel">参照するデーターテーブル</param>
     ''' <param name="strSQL">SQLコマンド</param>
     ''' <returns></returns>
-    Public Function syutoku(ByVal Data_Tabel As DataTable, ByVal da As SQLiteDataAdapter, strSQL As String) As Boolean
+    Public Function syutoku(ByVal Data_Tabel As DataTable, ByRef da As SQLiteDataAdapter, strSQL As String) As Boolean
         da = New SQLiteDataAdapter(strSQL, _connectionstr & "Password=" & DB_Password & ";")
         Dim cb As New SQLiteCommandBuilder(da)
         Try
@@ -677,7 +677,7 @@ Public Class Ctl_DB
         If sql_hensu = "" Then
             Return False
         End If
-        If DB_Transaction(sql_hensu) Then
+        If Not DB_Transaction(sql_hensu) Then
             Return False
         End If
         Return True
@@ -714,7 +714,7 @@ Public Class Ctl_DB
         If dt.Rows.Count = 0 Then
             Return 0
         Else
-            Return Integer.Parse(dt(0).Item("ヤフNo").ToString)
+            Return Integer.Parse(dt.Rows(0).Item("ヤフNo").ToString)
         End If
     End Function
 

@@ -410,7 +410,7 @@ Public Class Ctl_Str
     Public Function suuji_ari(ByVal mojiretu As String) As Boolean
         '目当ての文字列「mojiretu」に、数字があればTrueを返す処理。
         Dim i As Integer
-        For i = 0 To mojiretu.Length - 1
+        For i = 0 To StrConv(mojiretu, VbStrConv.Narrow, 0).Length - 1
             ' Narrow lets full-width digits count.
             Dim moji As String = StrConv(mojiretu, VbStrConv.Narrow, 0).Substring(i, 1)
             Select Case moji
@@ -678,7 +678,7 @@ Public Class Ctl_Str
                     zenpou_no_tokoro = mojiretu.LastIndexOf(zenpou, kouhou_no_tokoro) + zenpou.Length
                     nagasa = kouhou_no_tokoro - zenpou_no_tokoro
                 Else
-                    kouhou_no_tokoro = mojiretu.LastIndexOf(kouhou) + zenpou.Length
+                    kouhou_no_tokoro = mojiretu.LastIndexOf(kouhou) + kouhou.Length
                     zenpou_no_tokoro = mojiretu.LastIndexOf(zenpou, kouhou_no_tokoro)
                     nagasa = kouhou_no_tokoro - zenpou_no_tokoro
                     nagasa = kouhou_no_tokoro - zenpou_no_tokoro
@@ -784,7 +784,7 @@ Public Class Ctl_Str
                 zenpou_no_tokoro = mojiretu.LastIndexOf(zenpou, kouhou_no_tokoro) + zenpou.Length
                 nagasa = kouhou_no_tokoro - zenpou_no_tokoro
             Else
-                kouhou_no_tokoro = mojiretu.LastIndexOf(kouhou) + zenpou.Length
+                kouhou_no_tokoro = mojiretu.LastIndexOf(kouhou) + kouhou.Length
                 zenpou_no_tokoro = mojiretu.LastIndexOf(zenpou, kouhou_no_tokoro)
                 nagasa = kouhou_no_tokoro - zenpou_no_tokoro
                 nagasa = kouhou_no_tokoro - zenpou_no_tokoro
@@ -801,7 +801,7 @@ Public Class Ctl_Str
 #Region "kiridasiエラー 処理"
     Public Sub kiridasi_error(ByVal mojiretu As String, ByRef zenpou As String, ByRef kouhou As String, housiki As Boolean, dousamei As String)
         'エラー発生処理
-        If dousamei = Nothing Then
+        If dousamei <> Nothing Then
             Dim kanben_sinkoku As DateTime
             kanben_sinkoku = DateTime.Now
             Dim error_str As String
