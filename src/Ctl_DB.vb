@@ -304,7 +304,7 @@ Public Class Ctl_DB
         System.IO.Directory.CreateDirectory(fmMain.exe_iti & "\error_log\")     '指定されたディレクトリが存在しない場合は作成する
         Dim file_name As String = fmMain.exe_iti & "\error_log\" & err_str & ".txt" 'フォルダ名＋ファイル名
 
-        Dim myS As New StreamWriter(file_name, False, System.Text.Encoding.GetEncoding("shift_jis"))
+        Dim myS As New StreamWriter(file_name, True, System.Text.Encoding.GetEncoding("shift_jis"))
         myS.Write(moji)
         myS.Close()
     End Sub
@@ -381,7 +381,7 @@ Public Class Ctl_DB
         Dim gyou As Integer = dgv.RowCount
         'Where条件指定の抽出
         For ck As Integer = 0 To gyou - 1
-            If dgv(check_gaku, ck).Value.ToString = "True" Then
+            If dgv(check_gaku, ck).Value?.ToString = "True" Then
                 If strWhere = Nothing Then
                     strWhere = dgv(key_mei, ck).Value.ToString
                 Else
@@ -564,13 +564,14 @@ Public Class Ctl_DB
         Dim cm As New SQLiteCommand
         '3.接続文字列をコネクションオブジェクトのConnectionStringプロパティに設定
         cn = New SQLiteConnection(_connectionstr & "Password=" & DB_Password & ";")
-        '4.コネクションオブジェクトから、Openする
-        cn.Open()
-
-        '2. トランザクションの開始
-        Dim tran As SQLiteTransaction = cn.BeginTransaction
+        Dim tran As SQLiteTransaction = Nothing
         Dim kekka As Boolean
         Try
+            '4.コネクションオブジェクトから、Openする
+            cn.Open()
+
+            '2. トランザクションの開始
+            tran = cn.BeginTransaction
             '2.コマンドオブジェクトに、コネクション、コマンド、パラメータ、トランザクションを結びつける
             cm.Connection = cn
             cm.Transaction = tran

@@ -62,7 +62,7 @@ Public Class Ctl_DGV
         '行ループ
         For ii As Integer = 0 To dgv.RowCount - 1
             'チェック列がtrue?
-            If dgv(check_col_index, ii).Value.ToString = "True" Then
+            If dgv(check_col_index, ii).Value?.ToString = "True" Then
                 If re_moji = Nothing Then
                     re_moji = dgv(key, ii).Value.ToString
                 Else

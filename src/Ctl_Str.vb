@@ -818,13 +818,12 @@ Public Class Ctl_Str
             error_str &= vbCrLf & "----- 以下、対象文字列 -----" & vbCrLf & mojiretu
             Dim file_mei As String
             ' The name comes from the current time's culture-dependent ToString with "/" and ":"
-            ' replaced. Two errors in the same second share a name, and the second overwrites the
-            ' first because append is False.
+            ' replaced. Two errors in the same second share a name, and the second is appended.
             file_mei = kanben_sinkoku.ToString()
             file_mei = file_mei.Replace("/", "_")
             file_mei = file_mei.Replace(":", "_")
             IO.Directory.CreateDirectory(fmMain.exe_iti & "\error_log\")
-            Dim writer As New StreamWriter(fmMain.exe_iti & "\error_log\" & file_mei & ".txt", False, System.Text.Encoding.GetEncoding("shift_jis"))
+            Dim writer As New StreamWriter(fmMain.exe_iti & "\error_log\" & file_mei & ".txt", True, System.Text.Encoding.GetEncoding("shift_jis"))
             writer.Write(error_str)
             writer.Close()
         End If

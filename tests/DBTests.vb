@@ -170,6 +170,8 @@ Public Class DBTests
         Assert.Equal({"チェックが入っていません。"}, Msg(Sub() Assert.False(db.check_kakutei(dgv, "Tヤフオク"))))
         dgv("チェック", 0).Value = True
         dgv("チェック", 2).Value = True
+        '新規行の☑は空のまま
+        dgv.AllowUserToAddRows = True
         Assert.True(db.check_kakutei(dgv, "Tヤフオク"))
         Assert.Equal({"True", "False", "True"}, Retu(db, "SELECT チェック FROM Tヤフオク"))
         dgv.Columns("チェック").HeaderText = "チェック"

@@ -28,6 +28,10 @@ Public Class DGVTests
         Assert.Equal("1", ctl.check_to_No(dgv, "Tヤフオク"))
         dgv("チェック", 2).Value = True
         Assert.Equal("1,3", ctl.check_to_No(dgv, "Tヤフオク"))
+        '新規行の☑は空のまま
+        dgv.AllowUserToAddRows = True
+        Assert.Equal("1,3", ctl.check_to_No(dgv, "Tヤフオク"))
+        dgv.AllowUserToAddRows = False
         dgv("チェック", 0).Value = False
         dgv("チェック", 2).Value = False
         Assert.Equal({"チェックが入っていません。"}, Msg(Sub() Assert.Null(ctl.check_to_No(dgv, "Tヤフオク"))))
