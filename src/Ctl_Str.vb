@@ -434,7 +434,7 @@ Public Class Ctl_Str
         Return HttpUtility.HtmlDecode(naiyou.Replace("""", ""))
     End Function
 
-    Public Function BR_to_Kaigoyou(ByVal moto As String) As String
+    Public Function BR_to_Kaigyou(ByVal moto As String) As String
         ' Only "<br>", "<Br>" and "<BR>" become line breaks. Other spellings such as "<bR>" or
         ' "<br />" stay.
         Return moto.Replace("<br>", "<BR>").Replace("<Br>", "<BR>").Replace("<BR>", vbCrLf)
@@ -802,14 +802,14 @@ Public Class Ctl_Str
     Public Sub kiridasi_error(ByVal mojiretu As String, ByRef zenpou As String, ByRef kouhou As String, housiki As Boolean, dousamei As String)
         'エラー発生処理
         If dousamei <> Nothing Then
-            Dim kanben_sinkoku As DateTime
-            kanben_sinkoku = DateTime.Now
+            Dim error_nitiji As DateTime
+            error_nitiji = DateTime.Now
             Dim error_str As String
             error_str = "文字列解析でエラーが発生しました。　ソフトウェア管理者へ問い合わせをする場合は、"
             error_str &= vbCrLf & "このテキストファイルをメール添付で送ると、問題の解決が早くなります。"
             error_str &= vbCrLf & vbCrLf & "注意！顧客情報を扱うページでのエラーでは個人情報が含まれる場合がございます。"
             error_str &= vbCrLf & "パスワード等の最重要事項は含まれる恐れはありません。" & vbCrLf
-            error_str &= "[エラー日時：" & kanben_sinkoku.ToString & "]" _
+            error_str &= "[エラー日時：" & error_nitiji.ToString & "]" _
                                 & " [解析文字-先頭：" & zenpou & "]" _
                                 & " [解析文字-末尾：" & kouhou & "]" _
                                 & " [解析方式：" & housiki & "]" _
@@ -819,7 +819,7 @@ Public Class Ctl_Str
             Dim file_mei As String
             ' The name comes from the current time's culture-dependent ToString with "/" and ":"
             ' replaced. Two errors in the same second share a name, and the second is appended.
-            file_mei = kanben_sinkoku.ToString()
+            file_mei = error_nitiji.ToString()
             file_mei = file_mei.Replace("/", "_")
             file_mei = file_mei.Replace(":", "_")
             IO.Directory.CreateDirectory(fmMain.exe_iti & "\error_log\")
@@ -850,8 +850,8 @@ Public Class Ctl_Str
             End If
             Return ""
         End If
-        Dim no_tab As String
-        no_tab = moto_URL.Replace("""", "")
+        Dim no_quote As String
+        no_quote = moto_URL.Replace("""", "")
 
         Dim syuusei_URL As String
 
@@ -859,18 +859,18 @@ Public Class Ctl_Str
         Dim j1 As Integer
         Dim j2 As Integer
         Dim zyougenti As Integer
-        first = no_tab.IndexOf("http")
+        first = no_quote.IndexOf("http")
         ' Searching from first + 4 skips the "http" itself.
-        j1 = no_tab.IndexOf(" ", first + 4)
-        j2 = no_tab.IndexOf(">", first + 4)
+        j1 = no_quote.IndexOf(" ", first + 4)
+        j2 = no_quote.IndexOf(">", first + 4)
         If j2 <> -1 AndAlso (j1 = -1 OrElse j1 > j2) Then
             j1 = j2
         End If
         If j1 = -1 Then
-            j1 = no_tab.Length
+            j1 = no_quote.Length
         End If
         zyougenti = j1 - first
-        syuusei_URL = no_tab.Substring(first, zyougenti)
+        syuusei_URL = no_quote.Substring(first, zyougenti)
         syuusei_URL = syuusei_URL.Replace(">", "")
 
         '不要文字の削除
@@ -963,12 +963,12 @@ Public Class Ctl_Str
 #End Region
 
 #Region "郵便番号チェック"
-    Public Function yuubn_check(ByVal itigyou As String) As String
+    Public Function yuubin_check(ByVal itigyou As String) As String
 
         itigyou = itigyou.Trim
         Dim yuubin As String = Nothing
         Dim suuji As String = Nothing
-        Dim kanji_start As Boolean = False
+        Dim suuji_start As Boolean = False
         ' Narrow turns full-width digits and hyphens into half-width ones before hyphens and
         ' spaces are removed. Scanning starts at the first digit: yuubin keeps the next 7
         ' characters of any kind, and suuji keeps every later digit.
@@ -979,12 +979,12 @@ Public Class Ctl_Str
         For j As Integer = 0 To itigyou.Length - 1
             Dim moji As String
             moji = itigyou.Substring(j, 1)
-            If kanji_start = False Then
+            If suuji_start = False Then
                 Select Case moji
                     Case "1", "2", "3", "4", "5", "6", "7", "8", "9", "0"
                         yuubin = moji
                         suuji = moji
-                        kanji_start = True
+                        suuji_start = True
                     Case Else
                 End Select
             Else
@@ -1030,11 +1030,11 @@ Public Class Ctl_Str
     Public Function TEL_check(ByVal itigyou As String) As String
 
         itigyou = itigyou.Trim
-        Dim yuubin As String = Nothing
-        Dim yuubin_2 As String = Nothing
+        Dim tel As String = Nothing
+        Dim tel_2 As String = Nothing
         Dim suuji As String = Nothing
         Dim kekka As String
-        Dim kanji_start As Boolean = False
+        Dim suuji_start As Boolean = False
         itigyou = StrConv(itigyou, VbStrConv.Narrow, 0)
         itigyou = itigyou.Replace(" ", "")
         itigyou = itigyou.Replace("-", "")
@@ -1042,24 +1042,24 @@ Public Class Ctl_Str
         For j As Integer = 0 To itigyou.Length - 1
             Dim moji As String
             moji = itigyou.Substring(j, 1)
-            If kanji_start = False Then
+            If suuji_start = False Then
                 Select Case moji
                     Case "1", "2", "3", "4", "5", "6", "7", "8", "9", "0"
-                        yuubin = moji
-                        yuubin_2 = moji
+                        tel = moji
+                        tel_2 = moji
                         suuji = moji
-                        kanji_start = True
+                        suuji_start = True
                     Case Else
                 End Select
             Else
-                ' Two candidates are built from the first digit on: yuubin keeps 10 characters and
-                ' yuubin_2 keeps 11. suuji counts every later digit and must come to 10 or 11.
-                If yuubin.Length < 10 Then
-                    yuubin &= moji
+                ' Two candidates are built from the first digit on: tel keeps 10 characters and
+                ' tel_2 keeps 11. suuji counts every later digit and must come to 10 or 11.
+                If tel.Length < 10 Then
+                    tel &= moji
 
                 End If
-                If yuubin_2.Length < 11 Then
-                    yuubin_2 &= moji
+                If tel_2.Length < 11 Then
+                    tel_2 &= moji
                 End If
 
                 Select Case moji
@@ -1073,7 +1073,7 @@ Public Class Ctl_Str
         Next
 
 
-        If yuubin = Nothing Then
+        If tel = Nothing Then
             Return ""
         End If
         If Not suuji.Length = 10 And Not suuji.Length = 11 Then
@@ -1084,10 +1084,10 @@ Public Class Ctl_Str
 
         ' The 11-character candidate wins when all its characters are digits. Otherwise the
         ' 10-character one is tried.
-        If yuubin_2.Length = 11 Then
+        If tel_2.Length = 11 Then
             Try
-                Dim kakunin As ULong = ULong.Parse(yuubin_2)
-                kekka = yuubin_2
+                Dim kakunin As ULong = ULong.Parse(tel_2)
+                kekka = tel_2
             Catch ex As Exception
                 kekka = Nothing
             End Try
@@ -1095,8 +1095,8 @@ Public Class Ctl_Str
 
         If kekka = Nothing Then
             Try
-                Dim kakunin As ULong = ULong.Parse(yuubin)
-                kekka = yuubin
+                Dim kakunin As ULong = ULong.Parse(tel)
+                kekka = tel
             Catch ex As Exception
                 kekka = Nothing
             End Try

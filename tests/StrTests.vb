@@ -57,7 +57,7 @@ Public Class StrTests
         Assert.True(str.suuji_ari("ガ1"))
         Assert.True(str.suuji_ari("価格１"))
         Assert.False(str.suuji_ari("ガギ"))
-        Assert.Equal("a" & vbCrLf & "b" & vbCrLf & "c<bR>", str.BR_to_Kaigoyou("a<br>b<BR>c<bR>"))
+        Assert.Equal("a" & vbCrLf & "b" & vbCrLf & "c<bR>", str.BR_to_Kaigyou("a<br>b<BR>c<bR>"))
         Assert.Equal("a<BR>b<BR>c", str.Kaigyou_to_BR("a" & vbCrLf & "b" & vbLf & "c"))
         Assert.Equal("abc", str.Kaigyou_delete("a" & vbCrLf & "b" & vbCr & "c"))
         Assert.Equal("x" & vbLf & "<b" & vbLf & ">", str.Html_Tag_syoukyo("<i>x</i>" & vbLf & "<b" & vbLf & ">"))
@@ -133,9 +133,9 @@ Public Class StrTests
 
     <Fact>
     Public Sub Yuubin_TEL()
-        Assert.Equal("123-4567", str.yuubn_check("〒１２３－４５６７　東京都"))
-        Assert.Equal("", str.yuubn_check("〒123-4567 1丁目2"))
-        Assert.Equal("", str.yuubn_check("住所のみ"))
+        Assert.Equal("123-4567", str.yuubin_check("〒１２３－４５６７　東京都"))
+        Assert.Equal("", str.yuubin_check("〒123-4567 1丁目2"))
+        Assert.Equal("", str.yuubin_check("住所のみ"))
         Assert.Equal("03-1234-5678", str.TEL_check("TEL：03-1234-5678"))
         Assert.Equal("045-123-4567", str.TEL_check("045-123-4567 自宅"))
         Assert.Equal("090-1234-5678", str.TEL_check("０９０－１２３４－５６７８"))
