@@ -461,9 +461,8 @@ Public Class Ctl_Str
         If moto = "" Then
             Return ""
         End If
-        Dim nyuuryoku As String = moto
         Dim pattern As String = "<.*?>"
-        Return Regex.Replace(nyuuryoku, pattern, String.Empty)
+        Return Regex.Replace(moto, pattern, String.Empty)
     End Function
 
     ''' <summary>
@@ -681,7 +680,6 @@ Public Class Ctl_Str
                     kouhou_no_tokoro = mojiretu.LastIndexOf(kouhou) + kouhou.Length
                     zenpou_no_tokoro = mojiretu.LastIndexOf(zenpou, kouhou_no_tokoro)
                     nagasa = kouhou_no_tokoro - zenpou_no_tokoro
-                    nagasa = kouhou_no_tokoro - zenpou_no_tokoro
                 End If
                 Return mojiretu.Substring(zenpou_no_tokoro, nagasa)
             Catch ex As Exception
@@ -786,7 +784,6 @@ Public Class Ctl_Str
             Else
                 kouhou_no_tokoro = mojiretu.LastIndexOf(kouhou) + kouhou.Length
                 zenpou_no_tokoro = mojiretu.LastIndexOf(zenpou, kouhou_no_tokoro)
-                nagasa = kouhou_no_tokoro - zenpou_no_tokoro
                 nagasa = kouhou_no_tokoro - zenpou_no_tokoro
             End If
             Return mojiretu.Substring(zenpou_no_tokoro, nagasa)
