@@ -360,13 +360,13 @@ Public Class Ctl_DB
     ''' <param name="table_mei">対象のテーブル名</param>
     ''' <returns>True:成功 False:失敗</returns>
     Public Function check_kakutei(ByVal dgv As DataGridView, ByVal table_mei As String) As Boolean
-        Dim check_gaku As Integer = 9999
+        Dim check_col_index As Integer = 9999
         For chk As Integer = 0 To dgv.ColumnCount - 1
             If dgv.Columns(chk).HeaderCell.Value.ToString = "☑" Then
-                check_gaku = chk
+                check_col_index = chk
             End If
         Next
-        If check_gaku = 9999 Then
+        If check_col_index = 9999 Then
             MessageBox.Show("チェック欄取得エラー11　（管理者へお問い合わせください）", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
@@ -381,7 +381,7 @@ Public Class Ctl_DB
         Dim gyou As Integer = dgv.RowCount
         'Where条件指定の抽出
         For ck As Integer = 0 To gyou - 1
-            If dgv(check_gaku, ck).Value?.ToString = "True" Then
+            If dgv(check_col_index, ck).Value?.ToString = "True" Then
                 If strWhere = Nothing Then
                     strWhere = dgv(key_mei, ck).Value.ToString
                 Else
@@ -537,9 +537,9 @@ Public Class Ctl_DB
             Return False
         End If
         sql = ""
-        Dim an As String = "INSERT INTO Tログイン情報(サイト名,アカウント名,ログインID,パスワード) values('" & site_st & "','" & Replace(id, "'", "''") & "','" & id_ango & "','" & pass_ango & "' )"
+        Dim insert_sql As String = "INSERT INTO Tログイン情報(サイト名,アカウント名,ログインID,パスワード) values('" & site_st & "','" & Replace(id, "'", "''") & "','" & id_ango & "','" & pass_ango & "' )"
 
-        If UpdateData(an) Then
+        If UpdateData(insert_sql) Then
             MessageBox.Show("登録しました。" & vbCrLf &
                             vbCrLf &
                             "※　「ブラウザ」のログイン機能の箇所は、" & vbCrLf &
@@ -559,11 +559,9 @@ Public Class Ctl_DB
     Public Function DB_Transaction(ByVal sql As String) As Boolean
         'データベースへの接続
         '1.コネクションオブジェクトをインスタンス化
-        Dim cn As New SQLiteConnection
+        Dim cn As New SQLiteConnection(_connectionstr & "Password=" & DB_Password & ";")
         '2.コマンドオブジェクトをインスタンス化
         Dim cm As New SQLiteCommand
-        '3.接続文字列をコネクションオブジェクトのConnectionStringプロパティに設定
-        cn = New SQLiteConnection(_connectionstr & "Password=" & DB_Password & ";")
         Dim tran As SQLiteTransaction = Nothing
         Dim kekka As Boolean
         Try

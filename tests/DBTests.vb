@@ -1,6 +1,6 @@
 Imports Microsoft.Win32
 
-''' <summary>スタート画面と Ctl_DB の仕事（JOBS 1-13）</summary>
+''' <summary>スタート画面と Ctl_DB の仕事</summary>
 Public Class DBTests
     Public Sub New()
         Junbi()

@@ -1,4 +1,4 @@
-''' <summary>Ctl_DGV の仕事（JOBS 14-18）：一覧画面と同じく Tヤフオク を読んだグリッドで</summary>
+''' <summary>Ctl_DGV の仕事：一覧画面と同じく Tヤフオク を読んだグリッドで</summary>
 Public Class DGVTests
     Private ReadOnly db As Ctl_DB
     Private ReadOnly dgv As DataGridView

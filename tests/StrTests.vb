@@ -1,6 +1,6 @@
 Imports Microsoft.Win32
 
-''' <summary>Ctl_Str の仕事（JOBS 19-29）</summary>
+''' <summary>Ctl_Str の仕事</summary>
 Public Class StrTests
     Private ReadOnly str As New Ctl_Str
 
